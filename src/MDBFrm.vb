@@ -6,6 +6,7 @@ Public Class MDBFrm
             Select Case MsgBox("Do you want to save parameters ?", MsgBoxStyle.YesNoCancel, "HealthMonitor")
 
                 Case MsgBoxResult.Cancel
+                    e.Cancel = True
                     Exit Sub
                 Case MsgBoxResult.Yes
                     ' Saving from this window always sets the type to MDB and enables logging.

@@ -16,7 +16,7 @@ Partial Public Class MySQLForm
             ' Style 3 is Yes/No/Cancel. The prompt only appears when RetrieveValues succeeds, so
             ' an empty server name skips saving altogether.
             Select Case MsgBox("Do you want to save parameters ?", 3, "HealthMonitor")
-                Case MsgBoxResult.Cancel : Exit Sub
+                Case MsgBoxResult.Cancel : e.Cancel = True : Exit Sub
                 Case MsgBoxResult.No : Exit Select
                 ' Choosing Yes also marks MySQL as the enabled logging type before the values are
                 ' written.

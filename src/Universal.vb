@@ -91,8 +91,8 @@ Public Class Universal
         ' use picks the branch.
         Select Case Priv_Type
             Case "MSSQL"
-                ' Only the MSSQL and MySQL branches assign a result; every other type returns the
-                ' Boolean default, False.
+                ' Only the MSSQL, MySQL and MDB branches assign a result; every other type returns
+                ' the Boolean default, False.
                 ImportParameters = MSSQLImport(FileName, Simulate)
                 If (Not Simulate) And ImportParameters Then
                     MSSQLWriteValues()
@@ -102,7 +102,11 @@ Public Class Universal
                 If (Not Simulate) And ImportParameters Then
                     MySQLWriteValues()
                 End If
-            Case "Access"
+            Case "MDB"
+                ImportParameters = MDBImport(FileName, Simulate)
+                If (Not Simulate) And ImportParameters Then
+                    MDBWriteValues()
+                End If
             Case "Oracle"
         End Select
     End Function
@@ -112,9 +116,10 @@ Public Class Universal
                 Return MSSQLExport()
             Case "MySQL"
                 Return MySQLExport()
-            Case "Access"
+            Case "MDB"
+                Return MDBExport()
             Case "Oracle"
-            ' "None", "MDB" and any unknown type export only the enabled flag and the type.
+            ' "None" and any unknown type export only the enabled flag and the type.
             Case Else
                 Return NoneExport()
         End Select
@@ -170,7 +175,7 @@ Friend Module Universal_Private
                 Case "MySQL"
                     WriteValues = MySQLWriteValues()
                     Exit Function
-                Case "Access"
+                Case "MDB"
                     WriteValues = MDBWriteValues()
                     Exit Function
                 Case "Oracle"
