@@ -34,6 +34,11 @@ Friend Module Dialogs
         Return Function() Act(Function(F) TypeOf F Is T, Sub(F) Action(DirectCast(F, T)))
     End Function
 
+    ''' <summary>A window with the caption Title: does Action on it.</summary>
+    Friend Function OnWindow(ByVal Title As String, ByVal Action As Action(Of Form)) As Func(Of Boolean)
+        Return Function() Act(Function(F) F.Text = Title, Action)
+    End Function
+
     Friend Function Field(ByVal Form As Form, ByVal Name As String) As Control
         Return Form.Controls.Find(Name, True)(0)
     End Function
