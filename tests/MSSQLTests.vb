@@ -51,17 +51,22 @@ Public Class MSSQLTests
         Assert.Equal(Password, Stored("MSSQL\Password"))
     End Sub
 
-    <Fact>
-    Public Sub LogCreatesTheChecksTableWithThePluginsFieldsThenMarksRecovery()
+    Private Shared Function Configured(ByVal Database As String) As Universal
         Using Connection As New SqlClient.SqlConnection("Data Source=" & ServerName & ";User Id=" & Login & ";Password=" & Password)
             Connection.Open()
-            Call New SqlClient.SqlCommand("CREATE DATABASE [HMLog]", Connection).ExecuteNonQuery()
+            Call New SqlClient.SqlCommand("CREATE DATABASE [" & Database & "]", Connection).ExecuteNonQuery()
         End Using
         Store("Type", "MSSQL") : Store("Enabled", "True")
-        Store("MSSQL\ServerName", ServerName) : Store("MSSQL\Database", "HMLog") : Store("MSSQL\Login", Login)
+        Store("MSSQL\ServerName", ServerName) : Store("MSSQL\Database", Database) : Store("MSSQL\Login", Login)
         Store("MSSQL\Password", Password) : Store("MSSQL\UseIntegratedSecurity", "False") : Store("MSSQL\StayConnected", "False")
+        Output.GetStringBuilder().Clear()
+        Return New Universal
+    End Function
+
+    <Fact>
+    Public Sub LogCreatesTheChecksTableWithThePluginsFieldsThenMarksRecovery()
         Plugin("Disk", "Number", "FreeMB", "Text", "Volumes")
-        Dim Logging As New Universal
+        Dim Logging As Universal = Configured("HMLog")
         Logging.Log("host1", "Disk", 1, "low", {{"FreeMB", "", "12"}, {"Volumes", "", "C:"}})
         Logging.Log("host1", "Disk", 2, "full", New String(-1, 2) {})
         Logging.Log("host2", "Disk", 2, "full", New String(-1, 2) {})
@@ -74,5 +79,17 @@ Public Class MSSQLTests
                         "    @HostName = N'host1'" & vbLf & "    @Value2 = N'C:'" & vbLf & "    @Value1 = N'12'", Ran)
         Assert.Equal(3, Ran.Split({vbLf}, StringSplitOptions.None).Count(Function(Line) Line.StartsWith("(1 row affected)")))
         Assert.EndsWith("(2 rows affected)", Ran.Trim())
+    End Sub
+
+    <Fact>
+    Public Sub LogRefusesABadHostOrCheckNameAndSendsNothing()
+        Dim Logging As Universal = Configured("HMRefused")
+        For Each Bad As String() In {({"", "Disk"}), ({New String("h"c, 65), "Disk"}), ({"host1", "Disk;DROP"}), ({"host1", New String("c"c, 26)})}
+            Logging.Log(Bad(0), Bad(1), 1, "m", New String(-1, 2) {})
+        Next
+        Assert.Equal("", Output.ToString())
+        Dim Logged As String() = TakeLog()
+        Assert.Equal(2, Logged.Count(Function(Line) Line.EndsWith("HostName parameter is invalid")))
+        Assert.Equal(2, Logged.Count(Function(Line) Line.EndsWith("CheckName parameter is invalid")))
     End Sub
 End Class
