@@ -83,12 +83,8 @@ Public Class MSSQLTests
 
     <Fact>
     Public Sub LogRefusesABadHostOrCheckNameAndSendsNothing()
-        Dim Logging As Universal = Configured("HMRefused")
-        For Each Bad As String() In {({"", "Disk"}), ({New String("h"c, 65), "Disk"}), ({"host1", "Disk;DROP"}), ({"host1", New String("c"c, 26)})}
-            Logging.Log(Bad(0), Bad(1), 1, "m", New String(-1, 2) {})
-        Next
+        Dim Logged As String() = LogRefused(Configured("HMRefused"))
         Assert.Equal("", Output.ToString())
-        Dim Logged As String() = TakeLog()
         Assert.Equal(2, Logged.Count(Function(Line) Line.EndsWith("HostName parameter is invalid")))
         Assert.Equal(2, Logged.Count(Function(Line) Line.EndsWith("CheckName parameter is invalid")))
     End Sub

@@ -76,12 +76,8 @@ Public Class MySQLTests
 
     <Fact>
     Public Sub LogRefusesABadHostOrCheckNameAndWritesNothing()
-        Dim Logging As Universal = Configured()
-        For Each Bad As String() In {({"", "Ping"}), ({New String("h"c, 65), "Ping"}), ({"host1", "Ping;DROP"}), ({"host1", New String("c"c, 26)})}
-            Logging.Log(Bad(0), Bad(1), 1, "m", New String(-1, 2) {})
-        Next
+        Dim Logged As String() = LogRefused(Configured())
         Assert.Equal(0L, Query("SELECT COUNT(*) FROM information_schema.TABLES WHERE TABLE_SCHEMA = 'HMTest'"))
-        Dim Logged As String() = TakeLog()
         Assert.Equal(2, Logged.Count(Function(Line) Line.EndsWith("HostName parameter is invalid")))
         Assert.Equal(2, Logged.Count(Function(Line) Line.EndsWith("CheckName parameter is invalid")))
     End Sub

@@ -50,4 +50,16 @@ Friend Module Files
         TakeLog = IO.File.ReadAllLines(FileName)
         IO.File.Delete(FileName)
     End Function
+
+    ''' <summary>
+    ''' Logs with an empty and a too long host name, then a refused and a too long check name; gives
+    ''' the lines that this wrote to log.txt.
+    ''' </summary>
+    Friend Function LogRefused(ByVal Logging As DBLogging.Universal) As String()
+        TakeLog()
+        For Each Bad As String() In {({"", "Ping"}), ({New String("h"c, 65), "Ping"}), ({"host1", "Ping;DROP"}), ({"host1", New String("c"c, 26)})}
+            Logging.Log(Bad(0), Bad(1), 1, "m", New String(-1, 2) {})
+        Next
+        Return TakeLog()
+    End Function
 End Module
