@@ -11,8 +11,9 @@ Friend Module Dialogs
             Sub()
                 If Pending.Count > 0 AndAlso Pending.Peek()() Then Pending.Dequeue() : Waited = 0 : Return
                 Waited += 1
-                ' Nothing came that a step expects: close whatever is open so that the call returns.
-                If Waited > 200 And Application.OpenForms.Count > 0 Then Newest().DialogResult = DialogResult.No
+                ' Nothing came that a step expects: close whatever is open so that the call returns,
+                ' from the window's own loop, as a prompt that the closing opens needs this timer.
+                If Waited > 200 Then Act(Function(F) True, Sub(F) F.DialogResult = DialogResult.No)
             End Sub
         Clock.Start()
         Try
