@@ -232,26 +232,28 @@ Module MSSQL
 
     ''' <summary>
     ''' No database is named in the connection string. Queries reach it through USE or a three-part
-    ''' name. Example: server SRV1, login hm, password x gives "Data Source=SRV1;User
-    ''' Id=hm;Password=x".
+    ''' name. Example: server SRV1, login hm, password x;y gives "Data Source=SRV1;User
+    ''' ID=hm;Password="x;y"": the builder quotes a value that holds ; or =.
     ''' </summary>
     Private Function ConnectionString() As String
         'Returns the connectionstring for the current configuration
         Dim strSQL As String
+        Dim Builder As New SqlConnectionStringBuilder
         If Priv_MSSQLServerName = "" Then
             strSQL = "Missing SQLServerName"
         Else
+            Builder.DataSource = Priv_MSSQLServerName
             If Priv_MSSQLUseIntegratedSecurity = True Then
-                strSQL = "Data Source=%sqlservername%;Integrated Security=SSPI"
+                Builder.IntegratedSecurity = True
+                strSQL = Builder.ConnectionString
             ElseIf Priv_MSSQLLogin = "" Then
                 strSQL = "Missing Login"
             ElseIf Priv_MSSQLUseIntegratedSecurity = False Then
-                strSQL = "Data Source=%sqlservername%;User Id=%user%;Password=%password%"
+                Builder.UserID = Priv_MSSQLLogin
+                Builder.Password = Priv_MSSQLPassword
+                strSQL = Builder.ConnectionString
             End If
         End If
-        strSQL = Replace(strSQL, "%sqlservername%", Priv_MSSQLServerName)
-        strSQL = Replace(strSQL, "%user%", Priv_MSSQLLogin)
-        strSQL = Replace(strSQL, "%password%", Priv_MSSQLPassword)
         Return strSQL
     End Function
 

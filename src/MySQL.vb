@@ -231,7 +231,11 @@ Module MySQL
         Else
             Dim ConnStr As String
             If Priv_MySQLLogin = "" Then Return "Missing Login"
-            ConnStr = "Data Source=" & Priv_MySQLServerName & ";User Id=" & Priv_MySQLLogin & ";Password=" & Priv_MySQLPassword
+            Dim Builder As New ByteFX.Data.MySqlClient.MySqlConnectionStringBuilder
+            Builder.Server = Priv_MySQLServerName
+            Builder.UserID = Priv_MySQLLogin
+            Builder.Password = Priv_MySQLPassword
+            ConnStr = Builder.ConnectionString
             Return ConnStr
         End If
     End Function

@@ -2,7 +2,8 @@
 Imports DBLogging
 
 Public Class MSSQLTests
-    Private Const Login As String = "hm", Password As String = "secret"
+    ' The password holds ; and =, which the connection string must quote.
+    Private Const Login As String = "hm", Password As String = "se;cr=et"
     Private Shared ReadOnly Output As New IO.StringWriter
     Private Shared ReadOnly Server As New TdsServer(0, Login, Password, IO.TextWriter.Synchronized(Output))
     Private Shared ReadOnly ServerName As String = "127.0.0.1," & Server.Port
@@ -52,7 +53,7 @@ Public Class MSSQLTests
     End Sub
 
     Private Shared Function Configured(ByVal Database As String) As Universal
-        Using Connection As New SqlClient.SqlConnection("Data Source=" & ServerName & ";User Id=" & Login & ";Password=" & Password)
+        Using Connection As New SqlClient.SqlConnection(New SqlClient.SqlConnectionStringBuilder With {.DataSource = ServerName, .UserID = Login, .Password = Password}.ConnectionString)
             Connection.Open()
             Call New SqlClient.SqlCommand("CREATE DATABASE [" & Database & "]", Connection).ExecuteNonQuery()
         End Using

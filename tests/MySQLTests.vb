@@ -1,9 +1,10 @@
-' The MySQL jobs against the MariaDB server that .ci/run starts, with the login it makes.
+' The MySQL jobs against the MariaDB server that .ci/run starts, with the login it makes; its password
+' holds ; and =, which the connection string must quote.
 Imports DBLogging
 Imports MySql.Data.MySqlClient
 
 Public Class MySQLTests
-    Private Const Server As String = "127.0.0.1", Login As String = "dblogging", Password As String = "dblogging"
+    Private Const Server As String = "127.0.0.1", Login As String = "dblogging", Password As String = "db;log=ging"
 
     Public Sub New()
         Settings.Clear()
@@ -11,7 +12,7 @@ Public Class MySQLTests
     End Sub
 
     Private Shared Function Query(ByVal Sql As String) As Object
-        Using Connection As New MySqlConnection("Server=" & Server & ";User Id=" & Login & ";Password=" & Password)
+        Using Connection As New MySqlConnection(New MySqlConnectionStringBuilder With {.Server = Server, .UserID = Login, .Password = Password}.ConnectionString)
             Connection.Open()
             Return New MySqlCommand(Sql, Connection).ExecuteScalar()
         End Using
