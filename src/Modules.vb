@@ -213,7 +213,7 @@ Dim MDBConn As OleDbConnection
         ' Opening here lets the schema be created on a connection the caller has not opened.
         If MDBConn.State <> ConnectionState.Open Then MDBConn.Open()
 
-        Dim Cmd As String = "CREATE TABLE " & table_name & _
+        Dim Cmd As String = "CREATE TABLE [" & table_name & "]" & _
                         " ( [ID] int IDENTITY  NOT NULL , [HostName] varchar(64) NOT NULL , [Result] int NOT NULL , [MessageString] varchar(255) NULL , [CheckDate] datetime NOT NULL )"
         Try
             MDBCmd = New OleDbCommand(Cmd, MDBConn)
