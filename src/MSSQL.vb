@@ -383,7 +383,7 @@ Module MSSQL
                             sqlCmd.CommandText = query
                             sqlCmd.ExecuteNonQuery()
                         Catch ex As Exception
-                            TextFileLogging(sqlex.ToString)
+                            TextFileLogging(ex.ToString)
                         End Try
                     End If
 

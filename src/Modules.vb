@@ -348,13 +348,12 @@ Dim MDBConn As OleDbConnection
                             MDBCmd.CommandText = str
                             MDBCmd.ExecuteNonQuery()
                         Catch e As Exception
-                            TextFileLogging(MDBException.ToString)
+                            TextFileLogging(e.ToString)
                         End Try
                     End If
                 Else
                     TextFileLogging(MDBException.ToString)
                 End If
-                TextFileLogging(MDBException.ToString)
             End Try
             MDBCmd.Dispose()
             ' When StayConnected is False, each insert closes the connection and the next call

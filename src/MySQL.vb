@@ -359,7 +359,7 @@ Module MySQL
                             MySQLCmd.CommandText = SQL_Text
                             MySQLCmd.ExecuteNonQuery()
                         Catch ex As Exception
-                            TextFileLogging(msgEx.ToString)
+                            TextFileLogging(ex.ToString)
                         End Try
                     End If
 
