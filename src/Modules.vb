@@ -224,11 +224,12 @@ Dim MDBConn As OleDbConnection
         End Try
     End Sub
     ''' <summary>
-    ''' Any error from Open counts as a missing database. On success the connection is left open.
+    ''' Any error from Open counts as a missing database. On success the connection is closed again.
     ''' </summary>
     Private Function CheckDBExistance(ByVal MDBConn As OleDbConnection) As Boolean
         Try
             MDBConn.Open()
+            MDBConn.Close()
             Return True
         Catch e As Exception
             Return False

@@ -216,7 +216,7 @@ Module MySQL
             MySQLCmd.CommandText = SQL_Text
 
             MySQLCmd.ExecuteNonQuery()
-            StopConn()
+            SQLConn.Close()
             Return True
         Catch ex As Exception
             Return False
