@@ -271,6 +271,7 @@ Dim MDBConn As OleDbConnection
 
     Public Sub StartConn()
         Try
+            MDBConn.ConnectionString = ConnectionString()
             MDBConn.Open()
         Catch e As Exception
             TextFileLogging(e.ToString)
