@@ -85,12 +85,12 @@ Module MSSQL
             If valueemp = "**Error**" Then paramissing = True
 
             If Simulate = False And paramissing = False Then
+                Priv_MSSQLStayConnected = SearchParameter(doc, "MSSQLStayConnected")
+                Priv_MSSQLUseIntegratedSecurity = SearchParameter(doc, "MSSQLUseIntegratedSecurity")
                 Priv_MSSQLServerName = SearchParameter(doc, "MSSQLServerName")
                 Priv_MSSQLDatabase = SearchParameter(doc, "MSSQLDatabase")
                 Priv_MSSQLLogin = SearchParameter(doc, "MSSQLLogin")
                 Priv_MSSQLPassword = SearchParameter(doc, "MSSQLPassword")
-                Priv_MSSQLUseIntegratedSecurity = SearchParameter(doc, "MSSQLUseIntegratedSecurity")
-                Priv_MSSQLStayConnected = SearchParameter(doc, "MSSQLStayConnected")
 
             End If
 

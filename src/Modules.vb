@@ -168,8 +168,8 @@ Dim MDBConn As OleDbConnection
             Value = SearchParameter(Doc, "MDBStayConnected") : If Value = "**Error**" Then Inatives = True
 
             If Not Simulate And Not Inatives Then
-                Priv_MDBFileName = SearchParameter(Doc, "MDBFileName")
                 Priv_MDBStayConnected = SearchParameter(Doc, "MDBStayConnected")
+                Priv_MDBFileName = SearchParameter(Doc, "MDBFileName")
             End If
             Return Not Inatives
         Catch ex As Exception

@@ -68,11 +68,11 @@ Module MySQL
             If Value_Test = "**Error**" Then Missing_Param = True
 
             If Not (Simulate) And Not (Missing_Param) Then
+                Priv_MySQLStayConnected = SearchParameter(doc, "MySQLStayConnected")
                 Priv_MySQLServerName = SearchParameter(doc, "MySQLServerName")
                 Priv_MySQLDatabase = SearchParameter(doc, "MySQLDatabase")
                 Priv_MySQLLogin = SearchParameter(doc, "MySQLLogin")
                 Priv_MySQLPassword = SearchParameter(doc, "MySQLPassword")
-                Priv_MySQLStayConnected = SearchParameter(doc, "MySQLStayConnected")
             End If
 
             Return Not (Missing_Param)
