@@ -70,19 +70,19 @@ Module MSSQL
             ' nothing. Simulate only validates. An exception shows a message and returns False.
             Dim paramissing As Boolean = False
 
-            Dim valueemp As String
-            valueemp = SearchParameter(doc, "MSSQLServerName")
-            If valueemp = "**Error**" Then paramissing = True
-            valueemp = SearchParameter(doc, "MSSQLDatabase")
-            If valueemp = "**Error**" Then paramissing = True
-            valueemp = SearchParameter(doc, "MSSQLLogin")
-            If valueemp = "**Error**" Then paramissing = True
-            valueemp = SearchParameter(doc, "MSSQLPassword")
-            If valueemp = "**Error**" Then paramissing = True
-            valueemp = SearchParameter(doc, "MSSQLUseIntegratedSecurity")
-            If valueemp = "**Error**" Then paramissing = True
-            valueemp = SearchParameter(doc, "MSSQLStayConnected")
-            If valueemp = "**Error**" Then paramissing = True
+            Dim valuetemp As String
+            valuetemp = SearchParameter(doc, "MSSQLServerName")
+            If valuetemp = "**Error**" Then paramissing = True
+            valuetemp = SearchParameter(doc, "MSSQLDatabase")
+            If valuetemp = "**Error**" Then paramissing = True
+            valuetemp = SearchParameter(doc, "MSSQLLogin")
+            If valuetemp = "**Error**" Then paramissing = True
+            valuetemp = SearchParameter(doc, "MSSQLPassword")
+            If valuetemp = "**Error**" Then paramissing = True
+            valuetemp = SearchParameter(doc, "MSSQLUseIntegratedSecurity")
+            If valuetemp = "**Error**" Then paramissing = True
+            valuetemp = SearchParameter(doc, "MSSQLStayConnected")
+            If valuetemp = "**Error**" Then paramissing = True
 
             If Simulate = False And paramissing = False Then
                 Priv_MSSQLStayConnected = SearchParameter(doc, "MSSQLStayConnected")
@@ -237,24 +237,24 @@ Module MSSQL
     ''' </summary>
     Private Function ConnectionString() As String
         'Returns the connectionstring for the current configuration
-        Dim strSQL As String
+        Dim ConnStr As String
         Dim Builder As New SqlConnectionStringBuilder
         If Priv_MSSQLServerName = "" Then
-            strSQL = "Missing SQLServerName"
+            ConnStr = "Missing SQLServerName"
         Else
             Builder.DataSource = Priv_MSSQLServerName
             If Priv_MSSQLUseIntegratedSecurity = True Then
                 Builder.IntegratedSecurity = True
-                strSQL = Builder.ConnectionString
+                ConnStr = Builder.ConnectionString
             ElseIf Priv_MSSQLLogin = "" Then
-                strSQL = "Missing Login"
+                ConnStr = "Missing Login"
             ElseIf Priv_MSSQLUseIntegratedSecurity = False Then
                 Builder.UserID = Priv_MSSQLLogin
                 Builder.Password = Priv_MSSQLPassword
-                strSQL = Builder.ConnectionString
+                ConnStr = Builder.ConnectionString
             End If
         End If
-        Return strSQL
+        Return ConnStr
     End Function
 
     Public Function MSSQLTestConnection() As String

@@ -161,17 +161,17 @@ Dim MDBConn As OleDbConnection
             Doc.Load(FileName)
             ' Both parameters are checked before either is assigned, so a partial file changes
             ' nothing. With Simulate set, the file is only checked.
-            Dim Inatives As Boolean = False
+            Dim ParamMissing As Boolean = False
             Dim Value As String
 
-            Value = SearchParameter(Doc, "MDBFileName") : If Value = "**Error**" Then Inatives = True
-            Value = SearchParameter(Doc, "MDBStayConnected") : If Value = "**Error**" Then Inatives = True
+            Value = SearchParameter(Doc, "MDBFileName") : If Value = "**Error**" Then ParamMissing = True
+            Value = SearchParameter(Doc, "MDBStayConnected") : If Value = "**Error**" Then ParamMissing = True
 
-            If Not Simulate And Not Inatives Then
+            If Not Simulate And Not ParamMissing Then
                 Priv_MDBStayConnected = SearchParameter(Doc, "MDBStayConnected")
                 Priv_MDBFileName = SearchParameter(Doc, "MDBFileName")
             End If
-            Return Not Inatives
+            Return Not ParamMissing
         Catch ex As Exception
             MsgBox(ex.ToString)
         End Try

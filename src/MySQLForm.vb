@@ -27,7 +27,7 @@ Partial Public Class MySQLForm
             End Select
         End If
     End Sub
-    Private Sub MSSQLForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub MySQLForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'lecture des valeurs
         Try
             MySQLReadValues()
