@@ -67,10 +67,7 @@ process_error:
             If str = "DB Missing" Or str = "DB Created" Then
                 Exit Sub
             Else
-                Dim boxStyle As MsgBoxStyle
-                ' OkOnly is 0, so the sum is just Information (64).
-                boxStyle = MsgBoxStyle.OkOnly + MsgBoxStyle.Information
-                MsgBox(str, boxStyle, "HealthMonitor")
+                MsgBox(str, MsgBoxStyle.Information, "HealthMonitor")
                 Exit Sub
             End If
 
@@ -79,7 +76,7 @@ process_error:
     End Sub
 
     Private Sub SaveFileDialog1_FileOk(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles SaveFileDialog1.FileOk
-        TextBoxMDBFileName.Text() = SaveFileDialog1.FileName
+        TextBoxMDBFileName.Text = SaveFileDialog1.FileName
     End Sub
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         ' The dialog opens in the folder of the running assembly.

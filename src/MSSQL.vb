@@ -220,8 +220,7 @@ Module MSSQL
                 sqlCmd.CommandText = strSQL
                 ' USE throws if the database is missing or not accessible, which gives False. On
                 ' success the connection is closed. An empty name also returns False.
-                If sqlCmd.ExecuteNonQuery <> 1 Then
-                End If
+                sqlCmd.ExecuteNonQuery()
                 MSSQLConn.Close()
                 Return True
             Catch ex As Exception

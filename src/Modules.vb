@@ -289,7 +289,6 @@ Dim MDBConn As OleDbConnection
     Public Sub MDBExecuteLog(ByVal Hostname As String, ByVal CheckName As String, ByVal Result As Integer, ByVal MessageString As String)
         Dim MDBCmd As OleDbCommand
         Dim str As String = ""
-        Dim MDBException As OleDbException
 
         Try
             ' 64 matches the varchar(64) HostName column created by CreateTableSchema.
@@ -339,10 +338,9 @@ Dim MDBConn As OleDbConnection
                 MDBCmd.ExecuteNonQuery()
 
             Catch ex As OleDbException
-                MDBException = DirectCast(ex, OleDbException)
                 ' Only this one error code leads to creating the check's table and retrying the
                 ' same command once. Any other insert error is only logged.
-                If MDBException.ErrorCode = -2147217865 Then
+                If ex.ErrorCode = -2147217865 Then
                     CreateTableSchema(MDBConn, CheckName)
                     If str <> "" Then
 
@@ -354,7 +352,7 @@ Dim MDBConn As OleDbConnection
                         End Try
                     End If
                 Else
-                    TextFileLogging(MDBException.ToString)
+                    TextFileLogging(ex.ToString)
                 End If
             End Try
             MDBCmd.Dispose()

@@ -229,14 +229,12 @@ Module MySQL
         If Priv_MySQLServerName = "" Then
             Return "Missing MySQL Server Name"
         Else
-            Dim ConnStr As String
             If Priv_MySQLLogin = "" Then Return "Missing Login"
             Dim Builder As New ByteFX.Data.MySqlClient.MySqlConnectionStringBuilder
             Builder.Server = Priv_MySQLServerName
             Builder.UserID = Priv_MySQLLogin
             Builder.Password = Priv_MySQLPassword
-            ConnStr = Builder.ConnectionString
-            Return ConnStr
+            Return Builder.ConnectionString
         End If
     End Function
 
