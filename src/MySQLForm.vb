@@ -13,9 +13,9 @@ Partial Public Class MySQLForm
     Private Sub MySQLForm_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         'sauvegarde des valeurs
         If RetrieveValues() Then
-            ' Style 3 is Yes/No/Cancel. The prompt only appears when RetrieveValues succeeds, so
-            ' an empty server name skips saving altogether.
-            Select Case MsgBox("Do you want to save parameters ?", 3, "HealthMonitor")
+            ' The prompt only appears when RetrieveValues succeeds, so an empty server name skips
+            ' saving altogether.
+            Select Case MsgBox("Do you want to save parameters ?", MsgBoxStyle.YesNoCancel, "HealthMonitor")
                 Case MsgBoxResult.Cancel : e.Cancel = True : Exit Sub
                 Case MsgBoxResult.No : Exit Select
                 ' Choosing Yes also marks MySQL as the enabled logging type before the values are
@@ -83,7 +83,8 @@ Partial Public Class MySQLForm
             S = MySQLTestConnection()
             ' The "DB Missing" and "DB Created" results get no message here. Any other result
             ' string is shown to the user.
-            If Not (S = "DB Missing" Or S = "DB Created") Then : MsgBox(S, MsgBoxStyle.Information, "HealthMonitor")
+            If Not (S = "DB Missing" Or S = "DB Created") Then
+                MsgBox(S, MsgBoxStyle.Information, "HealthMonitor")
             End If
         End If
     End Sub
