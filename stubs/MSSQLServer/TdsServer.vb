@@ -82,7 +82,6 @@ Public Class TdsServer
                     Send(Stream, Reply)
                 Loop
             Catch ex As IOException
-            Catch ex As EndOfStreamException
             End Try
         End Using
     End Sub
